@@ -44,11 +44,15 @@ Public Class DNSManagementTests
 	End Sub
 
 	<Fact>
-	Public Sub CreateZoneWithDefaultAddressAndDeleteZone()
+	Public Sub CreateZoneWithDefaultAddress()
 		Dns.CreateZone("example.test", "192.0.2.1")
 		Assert.True(Dns.IsLocalZone("example.test"))
 		Assert.Equal({"example.test A 192.0.2.1"}, ZoneLines("example.test"))
+	End Sub
 
+	<Fact>
+	Public Sub DeleteZone()
+		Dns.CreateZone("example.test")
 		Dns.DeleteZone("example.test")
 		Assert.False(Dns.IsLocalZone("example.test"))
 	End Sub
@@ -68,15 +72,32 @@ Public Class DNSManagementTests
 	End Sub
 
 	<Fact>
-	Public Sub ConfiguresRecords()
+	Public Sub ConfigureARecordWithAndWithoutHostName()
 		Dns.CreateZone("example.test")
 		Dns.ConfigureARecord("example.test", "www", "192.0.2.2")
 		Dns.ConfigureARecord("example.test", Nothing, "192.0.2.3")
+		Assert.Equal({"www.example.test A 192.0.2.2", "example.test A 192.0.2.3"}, ZoneLines("example.test"))
+	End Sub
+
+	<Fact>
+	Public Sub ConfigureMXRecord()
+		Dns.CreateZone("example.test")
 		Dns.ConfigureMXRecord("example.test", "mail.example.test")
+		Assert.Equal({"example.test MX 10 mail.example.test"}, ZoneLines("example.test"))
+	End Sub
+
+	<Fact>
+	Public Sub ConfigureSRVRecord()
+		Dns.CreateZone("example.test")
 		Dns.ConfigureSRVRecord("example.test", DNSManagement.GetAutoDiscoverLookupForDomain("example.test"), "mail.example.test", 443)
+		Assert.Equal({"_autodiscover._tcp.example.test SRV 0 0 443 mail.example.test"}, ZoneLines("example.test"))
+	End Sub
+
+	<Fact>
+	Public Sub ConfigureCNAMERecord()
+		Dns.CreateZone("example.test")
 		Dns.ConfigureCNAMERecord("example.test", "autodiscover.example.test", "mail.example.test")
-		Assert.Equal({"www.example.test A 192.0.2.2", "example.test A 192.0.2.3", "example.test MX 10 mail.example.test",
-			"_autodiscover._tcp.example.test SRV 0 0 443 mail.example.test", "autodiscover.example.test CNAME mail.example.test"}, ZoneLines("example.test"))
+		Assert.Equal({"autodiscover.example.test CNAME mail.example.test"}, ZoneLines("example.test"))
 	End Sub
 
 	<Fact>
