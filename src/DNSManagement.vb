@@ -152,12 +152,16 @@ Public Class DNSManagement
 		Dim query As String = "SELECT * FROM MicrosoftDNS_Zone WHERE Name = '" & EscapeWqlString(domainName) & "'"
 		Dim q As New ObjectQuery(query)
 
-		Dim searcher As New ManagementObjectSearcher(DnsServerScope, q)
-		Dim coll As ManagementObjectCollection = searcher.Get()
+		Using searcher As New ManagementObjectSearcher(DnsServerScope, q)
+			Using coll As ManagementObjectCollection = searcher.Get()
 
-		For Each obj As ManagementObject In coll
-			obj.Delete()
-		Next
+				For Each obj As ManagementObject In coll
+					Using obj
+						obj.Delete()
+					End Using
+				Next
+			End Using
+		End Using
 
 	End Sub
 
@@ -219,6 +223,7 @@ Public Class DNSManagement
 			'Set the method parameters.
 			Using methodParams As ManagementBaseObject = managementClass.GetMethodParameters("CreateInstanceFromPropertyData")
 
+				methodParams("DnsServerName") = DnsServerName
 				methodParams("ContainerName") = ZoneName
 				' The MX record is always owned by the zone apex.
 				methodParams("OwnerName") = ZoneName
@@ -329,11 +334,13 @@ Public Class DNSManagement
 		Dim query As String = "SELECT * FROM MicrosoftDNS_Zone WHERE Name = '" & EscapeWqlString(domainName) & "'"
 		Dim q As New ObjectQuery(query)
 
-		Dim searcher As New ManagementObjectSearcher(ms, q)
-		Dim coll As ManagementObjectCollection = searcher.Get()
+		Using searcher As New ManagementObjectSearcher(ms, q)
+			Using coll As ManagementObjectCollection = searcher.Get()
 
-		' Query errors are not caught here and reach the caller.
-		IsLocalZone = coll.Count > 0
+				' Query errors are not caught here and reach the caller.
+				IsLocalZone = coll.Count > 0
+			End Using
+		End Using
 
 	End Function
 
@@ -348,10 +355,12 @@ Public Class DNSManagement
 			Dim query As String = "SELECT * FROM MicrosoftDNS_Zone WHERE Name = '" & EscapeWqlString(domainName) & "'"
 			Dim q As New ObjectQuery(query)
 
-			Dim searcher As New ManagementObjectSearcher(DnsServerScope, q)
-			Dim coll As ManagementObjectCollection = searcher.Get()
+			Using searcher As New ManagementObjectSearcher(DnsServerScope, q)
+				Using coll As ManagementObjectCollection = searcher.Get()
 
-			Return coll.Count > 0
+					Return coll.Count > 0
+				End Using
+			End Using
 
 		Catch ex As Exception
 			' A query failure, including having no connection, reads as "zone not found".

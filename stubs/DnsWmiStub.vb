@@ -64,6 +64,7 @@ Namespace Global.System.Management
 	End Class
 
 	Public Class ManagementObjectSearcher
+		Implements IDisposable
 
 		Private ReadOnly Scope As ManagementScope
 		Private ReadOnly Query As ObjectQuery
@@ -83,14 +84,22 @@ Namespace Global.System.Management
 			Return found
 		End Function
 
+		Public Sub Dispose() Implements IDisposable.Dispose
+		End Sub
+
 	End Class
 
 	Public Class ManagementObjectCollection
 		Inherits List(Of ManagementObject)
+		Implements IDisposable
+
+		Public Sub Dispose() Implements IDisposable.Dispose
+		End Sub
 	End Class
 
 	' A zone, kept in its file.
 	Public Class ManagementObject
+		Implements IDisposable
 
 		Private ReadOnly ZonePath As String
 
@@ -100,6 +109,9 @@ Namespace Global.System.Management
 
 		Public Sub Delete()
 			IO.File.Delete(ZonePath)
+		End Sub
+
+		Public Sub Dispose() Implements IDisposable.Dispose
 		End Sub
 
 	End Class
@@ -144,6 +156,8 @@ Namespace Global.System.Management
 			ElseIf RecordData.ContainsKey(ClassName) AndAlso methodName = "CreateInstanceFromPropertyData" Then
 				Dim zone As String = inParameters("ContainerName")
 				Dim owner As String = inParameters("OwnerName")
+				' The server that takes the record must be named; a missing name throws. This one serves this machine only.
+				Call New ManagementScope("\\" & CStr(inParameters("DnsServerName")) & "\root\MicrosoftDNS").Connect()
 				Dim file As String = ManagementScope.ZoneFile(Scope, zone)
 				If Not IO.File.Exists(file) Then Throw New Exception("The zone does not exist: " & zone)
 				If Not (String.Equals(owner, zone, StringComparison.OrdinalIgnoreCase) OrElse owner.EndsWith("." & zone, StringComparison.OrdinalIgnoreCase)) Then
