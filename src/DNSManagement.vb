@@ -83,19 +83,13 @@ Public Class DNSManagement
 
 			End If
 
-			Dim connOptions As ConnectionOptions = Nothing
-
-			connOptions = New ConnectionOptions
+			Dim connOptions As New ConnectionOptions
 			connOptions.Authentication = AuthenticationLevel.Packet
 			connOptions.Impersonation = ImpersonationLevel.Impersonate
 
-			If Not connOptions Is Nothing Then
-				' Calls run under the caller's identity on the target server. With "localhost" the
-				' path is \\localhost\root\MicrosoftDNS.
-				DnsServerScope = New ManagementScope(String.Format("\\{0}\root\MicrosoftDNS", DnsServerName), connOptions)
-			Else
-				DnsServerScope = New ManagementScope(String.Format("\\{0}\root\MicrosoftDNS", DnsServerName))
-			End If
+			' Calls run under the caller's identity on the target server. With "localhost" the
+			' path is \\localhost\root\MicrosoftDNS.
+			DnsServerScope = New ManagementScope(String.Format("\\{0}\root\MicrosoftDNS", DnsServerName), connOptions)
 
 			Dim bSuccessConnect As Boolean = False
 			Dim bFailedConnect As Boolean = False
